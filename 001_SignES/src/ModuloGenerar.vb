@@ -187,6 +187,7 @@ Module ModuloGenerar
         Catch ex As Exception
             GenerarError("333", ex.Message, ex.ToString)
             Application.Exit()
+            End
         End Try
     End Sub
     Sub Generar()
@@ -225,7 +226,7 @@ Module ModuloGenerar
                     ' The split is on the lowercase word "bearer" and the success file gets the
                     ' first three pieces. The response needs at least two occurrences, or the
                     ' index throws and Main writes error 588.
-                    vatos = resultado.Split("bearer", StringSplitOptions.None)
+                    vatos = resultado.Split({"bearer"}, StringSplitOptions.None)
                     pp = vatos(0) + vbCrLf + vatos(1) + vbCrLf + vatos(2) + vbCrLf
                     GenerarCorrecto(pp, resultado)
                 Else

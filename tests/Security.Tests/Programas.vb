@@ -1,0 +1,52 @@
+Imports System.IO
+Imports Xunit
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Runs the built programs under mono as processes, as the business application does.
+''' </summary>
+Module Programas
+    Public ReadOnly Raiz As String = BuscarRaiz(AppContext.BaseDirectory)
+    ' The test's own output folder is bin/<Config>/net10.0: the parts are built in the same Config.
+    Private ReadOnly Config As String = New DirectoryInfo(AppContext.BaseDirectory).Parent.Name
+
+    Private Function BuscarRaiz(carpeta As String) As String
+        Do Until File.Exists(Path.Combine(carpeta, "Security.slnx"))
+            carpeta = Path.GetDirectoryName(carpeta.TrimEnd("/"c))
+        Loop
+        Return carpeta
+    End Function
+
+    Function Exe(parte As String, nombre As String) As String
+        Return Path.Combine(Raiz, parte, "src", "bin", Config, "net48", nombre & ".exe")
+    End Function
+
+    Function CarpetaNueva() As String
+        Dim carpeta = Path.Combine(Path.GetTempPath(), "security-" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(carpeta)
+        Return carpeta
+    End Function
+
+    ''' <summary>
+    ''' Starts mono on the exe and waits for it; with pulsarIntro, Return is pressed on the
+    ''' display every second to answer the program's message boxes. Gives the exit code.
+    ''' </summary>
+    Function Ejecutar(exe As String, argumentos As String, Optional pulsarIntro As Boolean = False, Optional entorno As Dictionary(Of String, String) = Nothing) As Integer
+        Dim psi As New ProcessStartInfo("mono", """" & exe & """ " & argumentos) With {.UseShellExecute = False}
+        psi.Environment("MONO_IOMAP") = "all"
+        If entorno IsNot Nothing Then
+            For Each par In entorno
+                psi.Environment(par.Key) = par.Value
+            Next
+        End If
+        Using proceso = Process.Start(psi)
+            Dim limite = Date.Now.AddSeconds(120)
+            Do Until proceso.WaitForExit(1000)
+                If Date.Now > limite Then proceso.Kill() : Throw New TimeoutException(exe)
+                If pulsarIntro Then Process.Start("xdotool", "key Return").WaitForExit()
+            Loop
+            Return proceso.ExitCode
+        End Using
+    End Function
+End Module
