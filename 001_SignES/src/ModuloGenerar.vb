@@ -291,13 +291,20 @@ Module ModuloGenerar
                 ' The zip is saved as correctoSIGN_ES.zip in the run folder, next to the text
                 ' result files.
                 resultado = PostApi(parametrosFichero.Servidor & "/" & parametrosFichero.UuidExportacion & ".zip", headers2, parameters, jsonData, Method.Get, Path.Combine(carpetaejecucion, "correctoSIGN_ES.zip"))
-                If resultado.IndexOf("error") = 0 Then
+                If resultado.IndexOf("error") < 0 Then
                     GenerarCorrecto(parametrosFichero.UuidExportacion + vbCrLf + resultado, resultado)
                 Else
                     GenerarError("p:" & parametrosFichero.TipoFichero & "exn", "Error descargando Exportacion", resultado)
                 End If
 
             Case 10 'cOnsultar Factura uuid
+                resultado = PostApi(parametrosFichero.Servidor & "/" & parametrosFichero.UuidFactura, headers2, parameters, "", Method.Get)
+                If resultado.IndexOf("compliance") > 0 Then
+                    GenerarCorrecto(parametrosFichero.UuidFactura + vbCrLf + resultado, resultado)
+                    GenerarFicheroFactura(resultado)
+                Else
+                    GenerarError("p:" & parametrosFichero.TipoFichero & "exn", "Error Factura", resultado)
+                End If
             Case 11
                 parameters = New List(Of Parametro) From {
                New Parametro("number", parametrosFichero.CodigoFactura),
@@ -349,7 +356,7 @@ Module ModuloGenerar
 
         ' DownloadData sends the request a second time. WriteAllBytes replaces any existing file
         ' at that path.
-        If DescargarZip <> "" And jj.IndexOf("error") = 0 Then System.IO.File.WriteAllBytes(DescargarZip, client.DownloadData(request))
+        If DescargarZip <> "" And jj.IndexOf("error") < 0 Then System.IO.File.WriteAllBytes(DescargarZip, client.DownloadData(request))
         Return jj
     End Function
 
