@@ -94,7 +94,7 @@ Module IniciarApp
 
             End If
         Else
-            Dim Formulario = New Form2
+            Dim Formulario = New Form1
             Formulario.ShowDialog()
         End If
 

@@ -56,14 +56,6 @@ Public Class SignESTests
     End Function
 
     <Fact>
-    Sub SinArgumentoEscribeSinParametros()
-        Dim marca = Path.Combine(Path.GetDirectoryName(SignES), "sinparametros.txt")
-        File.Delete(marca)
-        Ejecutar(SignES, "")
-        Assert.True(File.Exists(marca))
-    End Sub
-
-    <Fact>
     Sub SinFicheroDePeticionDa788()
         Dim carpeta = CarpetaNueva()
         Ejecutar(SignES, carpeta)
