@@ -1,6 +1,4 @@
 Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
 Imports System.Text
 Imports Xunit
 
@@ -54,22 +52,9 @@ Public Class EnviarReportPdfEmail2025Tests
 
     <Fact>
     Sub MailSeEnviaPorSmtpConSusDestinatariosYAdjunto()
-        Dim libre As New TcpListener(IPAddress.Loopback, 0)
-        libre.Start()
-        Dim puerto = CType(libre.LocalEndpoint, IPEndPoint).Port
-        libre.Stop()
-        Dim carpeta = CarpetaNueva()
-        Using servidor = Process.Start("/usr/bin/python3", {"-m", "aiosmtpd", "-n", "-l", "127.0.0.1:" & puerto, "-c", "aiosmtpd.handlers.Mailbox", Path.Combine(carpeta, "buzon")})
+        Dim carpeta = CarpetaNueva(), puerto = PuertoLibre()
+        Using servidor = ArrancarServidor(puerto, "aiosmtpd", "-n", "-l", "127.0.0.1:" & puerto, "-c", "aiosmtpd.handlers.Mailbox", Path.Combine(carpeta, "buzon"))
             Try
-                Do
-                    Threading.Thread.Sleep(200)
-                    Try
-                        Using New TcpClient("127.0.0.1", puerto)
-                        End Using
-                        Exit Do
-                    Catch ex As SocketException
-                    End Try
-                Loop
                 Dim resultado = Generar(carpeta, Mail(puerto, Path.Combine(Comun, "informe.rpt")))
                 Assert.Equal({"1", "Enviado"}, {resultado(0), resultado(2)})
                 Assert.False(File.Exists(Path.Combine(carpeta, "mail.lannetra")))

@@ -1,4 +1,6 @@
 Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
 Imports Xunit
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -48,5 +50,28 @@ Module Programas
             Loop
             Return proceso.ExitCode
         End Using
+    End Function
+
+    Function PuertoLibre() As Integer
+        Dim libre As New TcpListener(IPAddress.Loopback, 0)
+        libre.Start()
+        PuertoLibre = CType(libre.LocalEndpoint, IPEndPoint).Port
+        libre.Stop()
+    End Function
+
+    ''' <summary>
+    ''' Starts a Python module as a server on the loopback port and waits until it answers.
+    ''' </summary>
+    Function ArrancarServidor(puerto As Integer, ParamArray argumentos As String()) As Process
+        Dim servidor = Process.Start("/usr/bin/python3", {"-m"}.Concat(argumentos))
+        Do
+            Threading.Thread.Sleep(200)
+            Try
+                Using New TcpClient("127.0.0.1", puerto)
+                End Using
+                Return servidor
+            Catch ex As SocketException
+            End Try
+        Loop
     End Function
 End Module

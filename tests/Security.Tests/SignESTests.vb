@@ -1,7 +1,5 @@
 Imports System.IO
 Imports System.IO.Compression
-Imports System.Net
-Imports System.Net.Sockets
 Imports System.Text.Json
 Imports Xunit
 
@@ -14,10 +12,7 @@ Public Class SignESTests
     ''' The API stand-in, on a free loopback port, in this process.
     ''' </summary>
     Private Shared Function ArrancarApi() As String
-        Dim libre As New TcpListener(IPAddress.Loopback, 0)
-        libre.Start()
-        Dim direccion = "http://127.0.0.1:" & CType(libre.LocalEndpoint, IPEndPoint).Port & "/"
-        libre.Stop()
+        Dim direccion = "http://127.0.0.1:" & PuertoLibre() & "/"
         Call New ApiFirmaES.ServidorApi(direccion).Iniciar()
         Return direccion
     End Function
