@@ -32,9 +32,9 @@ Module Programas
 
     ''' <summary>
     ''' Starts mono on the exe and waits for it; with pulsarIntro, Return is pressed on the
-    ''' display every second to answer the program's message boxes. Gives the exit code.
+    ''' display every second to answer the program's message boxes.
     ''' </summary>
-    Function Ejecutar(exe As String, argumentos As String, Optional pulsarIntro As Boolean = False, Optional entorno As Dictionary(Of String, String) = Nothing) As Integer
+    Sub Ejecutar(exe As String, argumentos As String, Optional pulsarIntro As Boolean = False, Optional entorno As Dictionary(Of String, String) = Nothing)
         Dim psi As New ProcessStartInfo("mono", """" & exe & """ " & argumentos) With {.UseShellExecute = False}
         psi.Environment("MONO_IOMAP") = "all"
         If entorno IsNot Nothing Then
@@ -48,9 +48,8 @@ Module Programas
                 If Date.Now > limite Then proceso.Kill() : Throw New TimeoutException(exe)
                 If pulsarIntro Then Process.Start("xdotool", "key Return").WaitForExit()
             Loop
-            Return proceso.ExitCode
         End Using
-    End Function
+    End Sub
 
     Function PuertoLibre() As Integer
         Dim libre As New TcpListener(IPAddress.Loopback, 0)
