@@ -185,6 +185,7 @@ Public Module Funciones
         If Not IsNothing(Formu) Then
             Formu.lblprogreso.Text = Texto
             Formu.Refresh()
+            My.Application.DoEvents()
         End If
     End Sub
 End Module
