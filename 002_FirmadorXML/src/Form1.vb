@@ -139,6 +139,7 @@ Public Class Form1
 			Dim iCert As Integer
 			Dim objCert As X509Certificate2
 			For iCert = 0 To objCerts.Count - 1
+				Try
 				sMensaje = "Certificado nº : " + CStr(iCert) + ""
 				objCert = objCerts(iCert)
 
@@ -210,6 +211,12 @@ Public Class Form1
 					End If
 				End If
 				sMensaje = ""
+				Catch ex As Exception
+					' A certificate that cannot be described, such as one whose public key cannot be
+					' read, is skipped and the search goes on with the next one.
+					Console.WriteLine("Information could not be written out for this certificate.")
+					MsgBox("No se puede obtener información de este certificado.")
+				End Try
 
 			Next iCert
 
@@ -219,8 +226,8 @@ Public Class Form1
 			' every certificate.
 			Return BuscarFirma("")
 		Catch ex As Exception
-			' Any exception while describing one certificate ends the whole search with Nothing;
-			' the remaining certificates are not offered.
+			' An exception outside the description of one certificate, such as opening the store,
+			' ends the search with Nothing.
 			Console.WriteLine("Information could not be written out for this certificate.")
 			MsgBox("No se puede obtener información de este certificado.")
 		End Try
@@ -308,8 +315,8 @@ Public Class Form1
 
 
 		If nodeList.Count = 0 Then
-			' A document with no Signature element counts as verified.
-			Return True
+			' A document with no Signature element is not signed.
+			Return False
 		Else
 			Return VerificarFirmaConCertificado(xmlDoc, objCertificado)
 		End If
@@ -395,10 +402,9 @@ Public Class Form1
 			xmlFirmado = Nothing
 
 			Dim nombreNuevo As String
-			' Replaces every case-insensitive occurrence in the full path, folder names included:
-			' a folder named firmar becomes Firmada and the rename then targets a different
-			' directory.
-			nombreNuevo = Replace(fichero, LITERAL_FIRMAR, LITERAL_FIRMADO, 1, -1, CompareMethod.Text)
+			' Replaces every case-insensitive occurrence in the file name only, so the file stays
+			' in its folder whatever the folder names hold.
+			nombreNuevo = Path.Combine(Path.GetDirectoryName(fichero), Replace(Path.GetFileName(fichero), LITERAL_FIRMAR, LITERAL_FIRMADO, 1, -1, CompareMethod.Text))
 
 			' Rename throws if the target name already exists; the Catch logs it and the loop
 			' moves on.
@@ -432,7 +438,7 @@ Public Class Form1
 			xmlFirmado.Save(fichero)
 			xmlFirmado = Nothing
 			Dim nombreNuevo As String
-			nombreNuevo = Replace(fichero, LITERAL_FIRMAR, LITERAL_FIRMADO, 1, -1, CompareMethod.Text)
+			nombreNuevo = Path.Combine(Path.GetDirectoryName(fichero), Replace(Path.GetFileName(fichero), LITERAL_FIRMAR, LITERAL_FIRMADO, 1, -1, CompareMethod.Text))
 
 			Rename(fichero, nombreNuevo)
 			fichero = nombreNuevo
@@ -478,6 +484,7 @@ Public Class Form1
             signature.ComputeSignature()
         Catch e As System.Exception
             Console.WriteLine(e.Message)
+            Throw
         End Try
 
 
@@ -494,7 +501,8 @@ Public Class Form1
     End Function
 
     Private Function GetSignatureReference() As Reference
-        Dim reference = New Reference()
+        ' An empty Uri references the whole document.
+        Dim reference = New Reference("")
         reference.AddTransform(New XmlDsigEnvelopedSignatureTransform())
 
         Return reference
@@ -540,7 +548,7 @@ Public Class Form1
 
         Dim signed = New SignedXml(xmlDocument)
 
-        signed.LoadXml(xmlDocument.DocumentElement)
+        signed.LoadXml(CType(xmlDocument.GetElementsByTagName("Signature", SignedXml.XmlDsigNamespaceUrl)(0), XmlElement))
 
         ' Check the signature and return the result.
         If Not signed.CheckSignature(certificate, True) Then
@@ -587,7 +595,7 @@ Public Class Form1
             xmlDoc = Nothing
 
             Dim ficheroNuevo As String
-            ficheroNuevo = Replace(fichero, LITERAL_FIRMAR, LITERAL_FIRMADO, 1, -1, CompareMethod.Text)
+            ficheroNuevo = Path.Combine(Path.GetDirectoryName(fichero), Replace(Path.GetFileName(fichero), LITERAL_FIRMAR, LITERAL_FIRMADO, 1, -1, CompareMethod.Text))
 
             Rename(fichero, ficheroNuevo)
             fichero = ficheroNuevo

@@ -41,6 +41,7 @@ Module IniciarApp
     Dim Certificado As String
     Dim Pass As String
     Dim Parametros As String
+    Dim FicherosConError As String = ""
 
     Sub Main()
         If carpetaejecucion = "" Then
@@ -90,6 +91,7 @@ Module IniciarApp
                     GenerarError(GenerarErrores.Caducado, fechanormal.ToString("dd'/'MM'/'yyyy"))
                 End If
                 Firmar()
+                If FicherosConError <> "" Then GenerarError(GenerarErrores.ErrorAlFirmar, FicherosConError)
                 GenerarError(GenerarErrores.TodoCorrecto)
 
             End If
@@ -154,18 +156,21 @@ Module IniciarApp
 
             ' The signed document overwrites the source file before the rename.
             Dim output As New FileOutputStream(fichero)
-            UtilidadTratarNodo.saveDocumentToOutputStream(docFirmado(0), output, True)
-
-            output.close()
+            Try
+                UtilidadTratarNodo.saveDocumentToOutputStream(docFirmado(0), output, True)
+            Finally
+                output.close()
+            End Try
 
             My.Computer.FileSystem.RenameFile(fichero, My.Computer.FileSystem.GetFileInfo(ficheroFirmado).Name)
             fichero = ficheroFirmado
 
         Catch e As Exception
 
-            ' A failure is only written to the console; the loop goes on with the next file and
-            ' the result can still be 0.
+            ' A failure is written to the console and the file noted; the loop goes on with the
+            ' next file and the result is then 5 with the files that failed.
             Console.WriteLine(e.Message)
+            FicherosConError &= IIf(FicherosConError = "", "", "|") & fichero
 
         End Try
     End Sub
@@ -222,6 +227,7 @@ Module IniciarApp
         CertificadoPassMal = 2
         SinFicheros = 3
         Caducado = 4
+        ErrorAlFirmar = 5
 
     End Enum
 
@@ -237,6 +243,7 @@ Module IniciarApp
             Case GenerarErrores.SinFicheros : Literal = "3-No hay ficheros para firmar"
             Case GenerarErrores.Caducado : Literal = "4-Correcto|"
             Case GenerarErrores.TodoCorrecto : Literal = "0-Sin errores al firmar"
+            Case GenerarErrores.ErrorAlFirmar : Literal = "5-Error al firmar|"
         End Select
         'Si existe el fichero de resultados lo elimino
         ' Obtener la ruta del directorio del ejecutable
@@ -252,7 +259,9 @@ Module IniciarApp
             SW.Close()
         Catch ex As Exception
 
-
+            ' The result could not be written: the process ends with code 1 instead of 0.
+            Console.WriteLine(ex.Message)
+            Environment.Exit(1)
         End Try
 
 

@@ -48,6 +48,14 @@ Public Class FirmadorXMLTests
         AssertFirmadoYRenombrado(carpeta, "B_FIRMAR_2.xml")
     End Sub
 
+    <Fact>
+    Sub AutomaticoSigueTrasUnFicheroQueNoSeFirmaYDa5()
+        Dim carpeta = Preparar("A_FIRMAR.xml")
+        File.WriteAllText(Path.Combine(carpeta, "xml", "B_FIRMAR.xml"), "<Factura><Numero>B</Factura>")
+        Assert.Equal("5-Error al firmar|" & Path.Combine(carpeta, "xml", "B_FIRMAR.xml"), Automatico(carpeta, "{0}/xml|{0}/c.p12|clave"))
+        AssertFirmadoYRenombrado(carpeta, "A_FIRMAR.xml")
+    End Sub
+
     <Theory>
     <InlineData("{0}/xml|{0}/c.p12", "1-Parametros incorrectos")>
     <InlineData("{0}/xml|{0}/c.p12|mala", "2-Certificado o contraseña incorrectos")>
@@ -59,10 +67,21 @@ Public Class FirmadorXMLTests
 
     <Fact>
     Sub InteractivoFirmaConElCertificadoDelAlmacen()
-        Dim carpeta = Preparar("X_FIRMAR.xml")
+        ' The folder's own name holds "firmar" too: only the file's name is to change.
+        Dim carpeta = Preparar("X_FIRMAR.xml") & "-porfirmar"
+        Directory.Move(carpeta.Replace("-porfirmar", ""), carpeta)
         Dim entorno As New Dictionary(Of String, String) From {{"HOME", carpeta}}
         Ejecutar("/usr/lib/mono/4.5/certmgr.exe", "-add -c My " & carpeta & "/c.cer", entorno:=entorno)
         Ejecutar("/usr/lib/mono/4.5/certmgr.exe", "-importKey -c -p clave My " & carpeta & "/c.p12", entorno:=entorno)
+        ' An EC certificate, whose public key Mono can't read, under a name that the store lists first.
+        Dim almacen = Path.Combine(carpeta, ".config", ".mono", "certs", "My")
+        Dim certificadoEC = New CertificateRequest("CN=Certificado EC", ECDsa.Create(), HashAlgorithmName.SHA256).CreateSelfSigned(Date.Now, Date.Now.AddYears(1)).Export(X509ContentType.Cert)
+        For i = 0 To 100000
+            Dim nombre = Path.Combine(almacen, "ec" & i & ".cer")
+            File.WriteAllBytes(nombre, certificadoEC)
+            If Directory.GetFiles(almacen)(0) = nombre Then Exit For
+            File.Delete(nombre)
+        Next
         Dim recordado = Path.Combine(Path.GetDirectoryName(Firmador), "FirmaHashCertificado.txt")
         File.Delete(recordado)
 
