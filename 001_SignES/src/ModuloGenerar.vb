@@ -91,8 +91,9 @@ Module ModuloGenerar
     ''' </summary>
     Sub LeerParametros(Fichero As String)
         Dim linea As String
+        Dim SR As StreamReader = Nothing
         Try
-            Dim SR As New StreamReader(Fichero)
+            SR = New StreamReader(Fichero)
             linea = SR.ReadLine  'tipo de llamada
             If linea.ToUpper = "TOKEN" Then
                 parametrosFichero.TipoFichero = 1
@@ -125,9 +126,11 @@ Module ModuloGenerar
                 parametrosFichero.TipoFichero = 11
 
             Else
+                SR.Close()
                 MsgBox("Parámetro desconocido", MsgBoxStyle.Critical)
                 GenerarError("parametro", "Parámetro incorrecto", linea.ToUpper)
                 Application.Exit()
+                End
                 Exit Sub
             End If
             linea = SR.ReadLine  ' Fichero Json
@@ -185,6 +188,7 @@ Module ModuloGenerar
             parametrosFichero.CodigoFactura = linea.Trim
             SR.Close()
         Catch ex As Exception
+            If SR IsNot Nothing Then SR.Close()
             GenerarError("333", ex.Message, ex.ToString)
             Application.Exit()
             End
