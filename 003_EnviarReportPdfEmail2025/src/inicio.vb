@@ -256,16 +256,16 @@ Module inicio
                         Debug.Print(formula.Name)
                         ' Verificar si el nombre de la fórmula tiene un valor definido en el diccionario
                         Dim nombreSinCaracteres As String = formula.Name.Replace("{@", "").Replace("}", "").Trim()
-                        ' Each value is set as a quoted string literal, so "Titulo|Ventas" gives
-                        ' 'Ventas'. Any exception in this loop is ignored, and the export goes
-                        ' ahead.
+                        ' Each value is set as a quoted string literal, its apostrophes doubled, so
+                        ' "Titulo|Ventas" gives 'Ventas'. An exception in this loop is thrown on, and
+                        ' the report is not exported.
                         If formulas.ContainsKey(nombreSinCaracteres) Then
                             ' Asignar el valor desde el diccionario a la fórmula del informe
-                            formula.Text = "'" & formulas(nombreSinCaracteres) & "'"
+                            formula.Text = "'" & formulas(nombreSinCaracteres).Replace("'", "''") & "'"
                         End If
                     Next
                 Catch ex As Exception
-
+                    Throw
                 End Try
 
             End If
@@ -277,6 +277,9 @@ Module inicio
 
             retorno = 1
             GenerarError("8111", ex.Message, ex.ToString)
+        Finally
+            cn.Close()
+            report.Close()
         End Try
         Return retorno
 
@@ -314,6 +317,8 @@ Module inicio
             ' writes 1274 again and returns False.
             Retorno = True
             GenerarError("1274", "Error generando la cabecera   " & ex.Message, ex.ToString)
+        Finally
+            cn.Close()
         End Try
 
         Try
@@ -429,7 +434,7 @@ Module inicio
         Contraseña = ""
 
         ' Windows-1252 encoding is used, matching LeerParametrosPDF.
-        Dim sr As New System.IO.StreamReader(Fichero, System.Text.Encoding.GetEncoding(1252))
+        Using sr As New System.IO.StreamReader(Fichero, System.Text.Encoding.GetEncoding(1252))
 
         While Not sr.EndOfStream
             Dim text As String = sr.ReadLine
@@ -529,6 +534,7 @@ Module inicio
             End Select
         End While
         sr.Close()
+        End Using
 
     End Sub
 

@@ -46,6 +46,13 @@ Namespace CrystalDecisions.CrystalReports.Engine
             Fichero = ruta
         End Sub
 
+        ''' <summary>
+        ''' The report file is read whole at Load, so closing only forgets which file it was.
+        ''' </summary>
+        Public Sub Close()
+            Fichero = Nothing
+        End Sub
+
         Public Sub ExportToDisk(formato As CrystalDecisions.Shared.ExportFormatType, ruta As String)
             If formato <> CrystalDecisions.Shared.ExportFormatType.PortableDocFormat Then Throw New NotSupportedException(formato.ToString())
             Dim lineas As New List(Of String) From {"Informe: " & Path.GetFileName(Fichero), "Formula de seleccion: " & RecordSelectionFormula}

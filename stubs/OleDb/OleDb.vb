@@ -17,6 +17,10 @@ Namespace Global.System.Data.OleDb
         Public Sub Open()
             Conexion.Open()
         End Sub
+
+        Public Sub Close()
+            Conexion.Close()
+        End Sub
     End Class
 
     Public Class OleDbCommand
