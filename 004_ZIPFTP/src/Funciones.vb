@@ -128,6 +128,9 @@ Public Module Funciones
         Using stream As Stream = request.GetRequestStream()
             stream.Write(fileData, 0, fileData.Length)
         End Using
+        ' The server's final answer: GetResponse throws when the upload did not go through.
+        Using response As FtpWebResponse = DirectCast(request.GetResponse(), FtpWebResponse)
+        End Using
     End Sub
     Public Sub ExtraerZip(rutaZip As String, carpetaDestino As String)
         If Not Directory.Exists(carpetaDestino) Then
