@@ -170,7 +170,7 @@ Module IniciarApp
             ' A failure is written to the console and the file noted; the loop goes on with the
             ' next file and the result is then 5 with the files that failed.
             Console.WriteLine(e.Message)
-            FicherosConError &= IIf(FicherosConError = "", "", "|") & fichero
+            FicherosConError &= "|" & fichero
 
         End Try
     End Sub
@@ -243,7 +243,7 @@ Module IniciarApp
             Case GenerarErrores.SinFicheros : Literal = "3-No hay ficheros para firmar"
             Case GenerarErrores.Caducado : Literal = "4-Correcto|"
             Case GenerarErrores.TodoCorrecto : Literal = "0-Sin errores al firmar"
-            Case GenerarErrores.ErrorAlFirmar : Literal = "5-Error al firmar|"
+            Case GenerarErrores.ErrorAlFirmar : Literal = "5-Error al firmar"
         End Select
         'Si existe el fichero de resultados lo elimino
         ' Obtener la ruta del directorio del ejecutable

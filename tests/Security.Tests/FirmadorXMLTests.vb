@@ -68,8 +68,9 @@ Public Class FirmadorXMLTests
     <Fact>
     Sub InteractivoFirmaConElCertificadoDelAlmacen()
         ' The folder's own name holds "firmar" too: only the file's name is to change.
-        Dim carpeta = Preparar("X_FIRMAR.xml") & "-porfirmar"
-        Directory.Move(carpeta.Replace("-porfirmar", ""), carpeta)
+        Dim carpeta = Preparar("X_FIRMAR.xml")
+        Directory.Move(carpeta, carpeta & "-porfirmar")
+        carpeta &= "-porfirmar"
         Dim entorno As New Dictionary(Of String, String) From {{"HOME", carpeta}}
         Ejecutar("/usr/lib/mono/4.5/certmgr.exe", "-add -c My " & carpeta & "/c.cer", entorno:=entorno)
         Ejecutar("/usr/lib/mono/4.5/certmgr.exe", "-importKey -c -p clave My " & carpeta & "/c.p12", entorno:=entorno)
