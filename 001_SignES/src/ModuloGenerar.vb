@@ -9,7 +9,7 @@ Module ModuloGenerar
     ''' request, result and error file is read from or written there.
     ''' </summary>
     Public carpetaejecucion As String = Command()
-    Public CarpetaDestiono As String
+    Public CarpetaDestino As String
 
 
     Sub Main()
@@ -131,7 +131,6 @@ Module ModuloGenerar
                 GenerarError("parametro", "Parámetro incorrecto", linea.ToUpper)
                 Application.Exit()
                 End
-                Exit Sub
             End If
             linea = SR.ReadLine  ' Fichero Json
             If linea <> "" Then
@@ -196,14 +195,14 @@ Module ModuloGenerar
     End Sub
     Sub Generar()
 
-        ' The token request is sent without Authorization. Every other call uses headers2 with the
-        ' bearer token from the request file.
+        ' The token request is sent without Authorization. Every other call uses headersConToken with
+        ' the bearer token from the request file.
         Dim headers As New List(Of Parametro) From {
             New Parametro("Content-Type", "application/json"),
             New Parametro("Connection", "keep-alive"),
             New Parametro("Accept", "application/json")
         }
-        Dim headers2 As New List(Of Parametro) From {
+        Dim headersConToken As New List(Of Parametro) From {
             New Parametro("Content-Type", "application/json"),
             New Parametro("Connection", "keep-alive"),
             New Parametro("Authorization", "Bearer " & parametrosFichero.Token),
@@ -219,8 +218,8 @@ Module ModuloGenerar
             jsonData = ""
         End If
         Dim resultado As String
-        Dim pp As String
-        Dim vatos() As String
+        Dim resumen As String
+        Dim partes() As String
         ' The values 1 to 11 come from the keyword on the first line of the request file. The
         ' default value 0 falls to Case Else.
         Select Case parametrosFichero.TipoFichero
@@ -230,15 +229,15 @@ Module ModuloGenerar
                     ' The split is on the lowercase word "bearer" and the success file gets the
                     ' first three pieces. The response needs at least two occurrences, or the
                     ' index throws and Main writes error 588.
-                    vatos = resultado.Split({"bearer"}, StringSplitOptions.None)
-                    pp = vatos(0) + vbCrLf + vatos(1) + vbCrLf + vatos(2) + vbCrLf
-                    GenerarCorrecto(pp, resultado)
+                    partes = resultado.Split({"bearer"}, StringSplitOptions.None)
+                    resumen = partes(0) + vbCrLf + partes(1) + vbCrLf + partes(2) + vbCrLf
+                    GenerarCorrecto(resumen, resultado)
                 Else
                     GenerarError("p:" & parametrosFichero.TipoFichero & "exn", "Error Token", resultado)
                 End If
 
             Case 2  'Contribuyente
-                resultado = PostApi(parametrosFichero.Servidor, headers2, parameters, jsonData, Method.Put)
+                resultado = PostApi(parametrosFichero.Servidor, headersConToken, parameters, jsonData, Method.Put)
                 ' Success is judged only by the marker word appearing after the first character of
                 ' the response. Otherwise the whole response goes to the error file.
                 If resultado.IndexOf("territory") > 0 Then
@@ -249,7 +248,7 @@ Module ModuloGenerar
             Case 3 'DAtos_firmante
                 ' The identifier becomes the last path segment, and the body is always "{}",
                 ' whatever JSON file was named.
-                resultado = PostApi(parametrosFichero.Servidor & "/" & parametrosFichero.UuidFirmante, headers2, parameters, "{}", Method.Put)
+                resultado = PostApi(parametrosFichero.Servidor & "/" & parametrosFichero.UuidFirmante, headersConToken, parameters, "{}", Method.Put)
                 If resultado.IndexOf("certificate") > 0 Then
                     GenerarCorrecto(parametrosFichero.UuidFirmante + vbCrLf + resultado, resultado)
                 Else
@@ -258,21 +257,21 @@ Module ModuloGenerar
 
 
             Case 4 'datos_cliente
-                resultado = PostApi(parametrosFichero.Servidor & "/" & parametrosFichero.UuidCliente, headers2, parameters, "{}", Method.Put)
+                resultado = PostApi(parametrosFichero.Servidor & "/" & parametrosFichero.UuidCliente, headersConToken, parameters, "{}", Method.Put)
                 If resultado.IndexOf("signer") > 0 Then
                     GenerarCorrecto(parametrosFichero.UuidCliente + vbCrLf + resultado, resultado)
                 Else
                     GenerarError("p:" & parametrosFichero.TipoFichero & "exn", "Error Contribuyente", resultado)
                 End If
             Case 5 'Datos software
-                resultado = PostApi(parametrosFichero.Servidor, headers2, parameters, "", Method.Get)
+                resultado = PostApi(parametrosFichero.Servidor, headersConToken, parameters, "", Method.Get)
                 If resultado.IndexOf("company") > 0 Then
                     GenerarCorrecto(resultado, "")
                 Else
                     GenerarError("p:" & parametrosFichero.TipoFichero & "exn", "Error Contribuyente", resultado)
                 End If
             Case 6 'enviar factura
-                resultado = PostApi(parametrosFichero.Servidor & "/" & parametrosFichero.UuidFactura, headers2, parameters, jsonData, Method.Put)
+                resultado = PostApi(parametrosFichero.Servidor & "/" & parametrosFichero.UuidFactura, headersConToken, parameters, jsonData, Method.Put)
                 If resultado.IndexOf("compliance") > 0 Then
                     GenerarCorrecto(parametrosFichero.UuidFactura + vbCrLf + resultado, resultado)
                 Else
@@ -285,7 +284,7 @@ Module ModuloGenerar
                New Parametro("issued_at_from", parametrosFichero.FechaInicio),
                New Parametro("issued_at_to", parametrosFichero.FechaFin)
                     }
-                resultado = PostApi(parametrosFichero.Servidor & "/" & parametrosFichero.UuidExportacion, headers2, parameters, "{}", Method.Put)
+                resultado = PostApi(parametrosFichero.Servidor & "/" & parametrosFichero.UuidExportacion, headersConToken, parameters, "{}", Method.Put)
                 If resultado.IndexOf("requested_at") > 0 Then
                     GenerarCorrecto(parametrosFichero.UuidExportacion + vbCrLf + resultado, resultado)
                 Else
@@ -294,7 +293,7 @@ Module ModuloGenerar
             Case 8 'descargar exportacion
                 ' The zip is saved as correctoSIGN_ES.zip in the run folder, next to the text
                 ' result files.
-                resultado = PostApi(parametrosFichero.Servidor & "/" & parametrosFichero.UuidExportacion & ".zip", headers2, parameters, jsonData, Method.Get, Path.Combine(carpetaejecucion, "correctoSIGN_ES.zip"))
+                resultado = PostApi(parametrosFichero.Servidor & "/" & parametrosFichero.UuidExportacion & ".zip", headersConToken, parameters, jsonData, Method.Get, Path.Combine(carpetaejecucion, "correctoSIGN_ES.zip"))
                 If resultado.IndexOf("error") < 0 Then
                     GenerarCorrecto(parametrosFichero.UuidExportacion + vbCrLf + resultado, resultado)
                 Else
@@ -302,7 +301,7 @@ Module ModuloGenerar
                 End If
 
             Case 10 'cOnsultar Factura uuid
-                resultado = PostApi(parametrosFichero.Servidor & "/" & parametrosFichero.UuidFactura, headers2, parameters, "", Method.Get)
+                resultado = PostApi(parametrosFichero.Servidor & "/" & parametrosFichero.UuidFactura, headersConToken, parameters, "", Method.Get)
                 If resultado.IndexOf("compliance") > 0 Then
                     GenerarCorrecto(parametrosFichero.UuidFactura + vbCrLf + resultado, resultado)
                     GenerarFicheroFactura(resultado)
@@ -314,7 +313,7 @@ Module ModuloGenerar
                New Parametro("number", parametrosFichero.CodigoFactura),
                New Parametro("series", parametrosFichero.SerieFacturas)
                    }
-                resultado = PostApi(parametrosFichero.Servidor, headers2, parameters, "", Method.Get)
+                resultado = PostApi(parametrosFichero.Servidor, headersConToken, parameters, "", Method.Get)
                 ' This search counts as successful whenever the response is longer than 40
                 ' characters, regardless of what it contains.
                 If resultado.Length > 40 Then
@@ -341,11 +340,11 @@ Module ModuloGenerar
         Dim request As New RestRequest With {
             .Method = Metodo
         }
-        For Each pp As Parametro In headers
-            request.AddHeader(pp.Clave, pp.Valor)
+        For Each cabecera As Parametro In headers
+            request.AddHeader(cabecera.Clave, cabecera.Valor)
         Next
-        For Each pp As Parametro In parametros
-            request.AddParameter(pp.Clave, pp.Valor, ParameterType.QueryString)
+        For Each parametro As Parametro In parametros
+            request.AddParameter(parametro.Clave, parametro.Valor, ParameterType.QueryString)
         Next
         ' Without query parameters, a body is attached only when json is non-empty. With them,
         ' json is attached even when it is empty.
@@ -354,14 +353,14 @@ Module ModuloGenerar
         Else
             request.AddJsonBody(json)
         End If
-        Dim jj As String
+        Dim respuesta As String
 
-        jj = client.Execute(request).Content.ToString()
+        respuesta = client.Execute(request).Content.ToString()
 
         ' DownloadData sends the request a second time. WriteAllBytes replaces any existing file
         ' at that path.
-        If DescargarZip <> "" And jj.IndexOf("error") < 0 Then System.IO.File.WriteAllBytes(DescargarZip, client.DownloadData(request))
-        Return jj
+        If DescargarZip <> "" And respuesta.IndexOf("error") < 0 Then System.IO.File.WriteAllBytes(DescargarZip, client.DownloadData(request))
+        Return respuesta
     End Function
 
 End Module
