@@ -58,7 +58,7 @@ Public Class Form1
 
 		' Stores the thumbprint so the next run offers this certificate first; the Boolean result
 		' is not checked, so a failed write only loses that preselection.
-		setFicheroHarsFirma(objCertificado.Thumbprint)
+		setFicheroHashCertificadoFirma(objCertificado.Thumbprint)
 
 		Return objCertificado
 
@@ -96,7 +96,7 @@ Public Class Form1
 
 	End Function
 
-	Public Function setFicheroHarsFirma(ByVal HashCertificado As String) As Boolean
+	Public Function setFicheroHashCertificadoFirma(ByVal HashCertificado As String) As Boolean
 		Try
 			Dim rutaCertificado As String
 			rutaCertificado = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location) + "\" + NombreFicheroHashCertificado
@@ -140,7 +140,7 @@ Public Class Form1
 			Dim objCert As X509Certificate2
 			For iCert = 0 To objCerts.Count - 1
 				Try
-				sMensaje = "Certificado nº : " + CStr(iCert) + ""
+				sMensaje = "Certificado nº : " + CStr(iCert)
 				objCert = objCerts(iCert)
 
 				sMensaje = sMensaje + vbNewLine + "Persona = " + objCert.Subject
@@ -557,7 +557,7 @@ Public Class Form1
     End Sub
 
 
-	Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles temporizador.Tick
+	Private Sub temporizador_Tick(sender As Object, e As EventArgs) Handles temporizador.Tick
 		' Stopped first so the Tick handler cannot run twice before End terminates the process.
 		temporizador.Stop()
 		End

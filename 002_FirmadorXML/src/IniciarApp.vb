@@ -1,6 +1,6 @@
 Option Compare Text
 
-Imports System.drawing
+Imports System.Drawing
 Imports System.IO
 Imports System.Security.Cryptography
 Imports System.Windows.Forms
@@ -31,9 +31,9 @@ Module IniciarApp
     Const SafeSaveOptions As SaveOptions = SaveOptions.DisableFormatting
 
     Private ficheroFirma As String
-    Private objCertificadoFirma As java.Security.Cert.X509Certificate
-    Private objPrivateKey As java.Security.PrivateKey
-    Private objProvider As java.Security.Provider
+    Private objCertificadoFirma As java.security.cert.X509Certificate
+    Private objPrivateKey As java.security.PrivateKey
+    Private objProvider As java.security.Provider
 
     Public carpetaejecucion As String = Microsoft.VisualBasic.Command()
 
@@ -54,12 +54,11 @@ Module IniciarApp
 
 
         Dim Fichero As String = Path.Combine(carpetaejecucion, "parametros.lannetra")
-        Dim contenido As String = ""
+        Parametros = ""
         If IO.File.Exists(Fichero) Then
-            contenido = IO.File.ReadAllText(Fichero)
+            Parametros = IO.File.ReadAllText(Fichero)
         End If
 
-        Parametros = contenido
         ' Without a "|", including when the parameters file is missing, the window opens instead
         ' of signing.
         If Parametros.Contains("|") And Parametros <> "" Then
@@ -81,11 +80,11 @@ Module IniciarApp
                     GenerarError(GenerarErrores.CertificadoPassMal)
                 End If
                 If Carpeta = "" Then
-                    Dim fechapies As java.util.Date = objCertificadoFirma.getNotAfter
+                    Dim fechaCaducidad As java.util.Date = objCertificadoFirma.getNotAfter
                     ' getTime() gives milliseconds since 1970 and one millisecond is 10000 .NET
                     ' ticks, so 1000 ms becomes 10,000,000 ticks, one second after the epoch.
-                    Dim milisegundos = fechapies.getTime() * 10000L
-                    Dim fechanormal = New Date(1970, 1, 1).AddTicks(milisegundos)
+                    Dim ticks = fechaCaducidad.getTime() * TimeSpan.TicksPerMillisecond
+                    Dim fechanormal = New Date(1970, 1, 1).AddTicks(ticks)
                     ' An empty folder field means only the expiry date is asked for; the file then
                     ' holds e.g. "4-Correcto|31/12/2025" and the process ends before signing.
                     GenerarError(GenerarErrores.Caducado, fechanormal.ToString("dd'/'MM'/'yyyy"))
@@ -211,7 +210,7 @@ Module IniciarApp
         ' Only a store with exactly one signing certificate is accepted; none or several leave the
         ' result Nothing, reported as code 2.
         If (certs.size() = 1) Then
-            objCertificadoFirma = CType(certs.get(0), java.Security.Cert.X509Certificate)
+            objCertificadoFirma = CType(certs.get(0), java.security.cert.X509Certificate)
             privateKey = ksStore.getPrivateKey(objCertificadoFirma)
             provider = ksStore.getProvider(objCertificadoFirma)
         End If
@@ -247,13 +246,13 @@ Module IniciarApp
         End Select
         'Si existe el fichero de resultados lo elimino
         ' Obtener la ruta del directorio del ejecutable
-        Dim FicheroRsultados As String = IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location) & "\" & FicheroResultadoAutomaticoError
+        Dim FicheroResultados As String = IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location) & "\" & FicheroResultadoAutomaticoError
         ' Combinar la ruta del directorio con el nombre del archivo
 
         Try
             ' The file is rewritten each time, so it holds only the last result.
-            IO.File.Delete(FicheroRsultados)
-            Dim SW As IO.StreamWriter = IO.File.AppendText(FicheroRsultados)
+            IO.File.Delete(FicheroResultados)
+            Dim SW As IO.StreamWriter = IO.File.AppendText(FicheroResultados)
             SW.Write(Literal + TextoOpcional)
             SW.Flush()
             SW.Close()
@@ -265,9 +264,6 @@ Module IniciarApp
         End Try
 
 
-        End
-        End
-        End
         End
 
     End Sub
