@@ -28,7 +28,7 @@ Module inicio
     ''' Command() returns the whole argument text, which is used as the folder path.
     ''' </summary>
     Public carpetaejecucion As String = Command()
-    Dim ponermsensaje As Boolean = False
+    Dim ponerMensaje As Boolean = False
 
     Sub Main()
 
@@ -63,7 +63,7 @@ Module inicio
 
             End Try
 
-            GenerarError("6155", ex.Message & "", ex.ToString)
+            GenerarError("6155", ex.Message, ex.ToString)
             Application.Exit()
             End
 
@@ -71,13 +71,13 @@ Module inicio
         ' GenerarPDF returns 0 on success and 1 on failure. Its own 8111 result is then
         ' overwritten by 1749.
         If GenerarPDF(ficheroRPT, consulta, tabla, baseDatos, ficheroPDF) > 0 Then
-            If ponermsensaje = True Then MsgBox("error generando informe")
+            If ponerMensaje = True Then MsgBox("error generando informe")
             GenerarError("1749", "Error generando el informe", "Error generando el informe")
             Application.Exit()
             End
         End If
 
-        If ponermsensaje = True Then MsgBox("informe generado")
+        If ponerMensaje = True Then MsgBox("informe generado")
 
         Try
             Fichero = System.IO.Path.Combine(CarpetaFicheros, "generarpdf.lannetra")
@@ -86,7 +86,7 @@ Module inicio
             MsgBox("No se pudo encontrar el fichero " & Fichero)
             ' A failed delete is recorded, but the run continues, and a later result overwrites
             ' this code.
-            GenerarError("9155", ex.Message & "", ex.ToString)
+            GenerarError("9155", ex.Message, ex.ToString)
 
         End Try
 
@@ -111,7 +111,7 @@ Module inicio
             Catch ex2 As Exception
 
             End Try
-            GenerarError("5000", ex.Message & "", ex.ToString)
+            GenerarError("5000", ex.Message, ex.ToString)
             Application.Exit()
             Exit Sub
         End Try
@@ -121,7 +121,7 @@ Module inicio
             System.IO.File.Delete(Fichero)
         Catch ex As Exception
 
-            GenerarError("5000", ex.Message & "", ex.ToString)
+            GenerarError("5000", ex.Message, ex.ToString)
             Application.Exit()
             Exit Sub
         End Try
@@ -165,7 +165,7 @@ Module inicio
 
                 SmtpMail.Send(Mail)
             Catch ex As Exception
-                GenerarError("2222", ex.Message & "", ex.ToString)
+                GenerarError("2222", ex.Message, ex.ToString)
                 Application.Exit()
                 End
             End Try
@@ -181,53 +181,52 @@ Module inicio
 
     Public Function GenerarPDF(ByVal Fichero As String, ByVal Consulta As String, ByVal tablareport As String, ByVal baseDatos As String, ByVal FicheroSalida As String) As Integer
         Dim retorno As Integer = 0
-        If ponermsensaje = True Then MsgBox("1")
+        If ponerMensaje = True Then MsgBox("1")
         Dim report As New ReportDocument
-        If ponermsensaje = True Then MsgBox("2")
+        If ponerMensaje = True Then MsgBox("2")
         Dim cn As New OleDbConnection(baseDatos)
         Dim da As New OleDbDataAdapter
-        If ponermsensaje = True Then MsgBox("3")
+        If ponerMensaje = True Then MsgBox("3")
 
         Try
             report.Load(Fichero)
-            If ponermsensaje = True Then MsgBox("4")
+            If ponerMensaje = True Then MsgBox("4")
             ' Any non-empty sixth settings line enables the header step. Its result is not
             ' checked, and the report is exported either way.
             If infmover <> "" Then
-                If Crear_CabeceraInformes(report, baseDatos) = False Then
-                End If
+                Crear_CabeceraInformes(report, baseDatos)
             End If
-            If ponermsensaje = True Then MsgBox("5")
+            If ponerMensaje = True Then MsgBox("5")
             ' The default "Table" mapping names the DataSet table after tablareport. The whole
             ' table is read, and the rows are filtered by the selection formula, not by SQL.
             da.TableMappings.Add("Table", tablareport)
-            If ponermsensaje = True Then MsgBox("6")
+            If ponerMensaje = True Then MsgBox("6")
             cn.Open()
-            If ponermsensaje = True Then MsgBox("7")
+            If ponerMensaje = True Then MsgBox("7")
             Dim cm As New OleDbCommand("select * from " & tablareport, cn)
-            If ponermsensaje = True Then MsgBox("8")
+            If ponerMensaje = True Then MsgBox("8")
             cm.CommandType = CommandType.Text
-            If ponermsensaje = True Then MsgBox("9")
+            If ponerMensaje = True Then MsgBox("9")
             da.SelectCommand = cm
-            If ponermsensaje = True Then MsgBox("10")
+            If ponerMensaje = True Then MsgBox("10")
 
             Dim ds As New DataSet(tablareport)
             da.Fill(ds)
-            If ponermsensaje = True Then MsgBox("11")
+            If ponerMensaje = True Then MsgBox("11")
             ' Data is bound only to the report's first table.
             report.Database.Tables.Item(0).SetDataSource(ds)
 
-            If ponermsensaje = True Then MsgBox("12")
+            If ponerMensaje = True Then MsgBox("12")
             ' Consulta is a Crystal record selection formula, not SQL.
             report.RecordSelectionFormula = Consulta
             ' Formulas are applied only when formulas.txt exists in carpetaejecucion.
-            If ponermsensaje = True Then MsgBox("13")
+            If ponerMensaje = True Then MsgBox("13")
             ' Ruta del archivo de fórmulas
-            Dim rutaArchivoFormulas As String = CarpetaEjecucion & "\formulas.txt"
-            If ponermsensaje = True Then MsgBox("14")
+            Dim rutaArchivoFormulas As String = carpetaejecucion & "\formulas.txt"
+            If ponerMensaje = True Then MsgBox("14")
             ' Crear un diccionario con las fórmulas del archivo
             Dim formulas As New Dictionary(Of String, String)
-            If ponermsensaje = True Then MsgBox("15")
+            If ponerMensaje = True Then MsgBox("15")
             ' Verificar si el archivo existe
             If System.IO.File.Exists(rutaArchivoFormulas) Then
                 ' Leer todas las líneas del archivo
@@ -251,22 +250,18 @@ Module inicio
                 Next
 
                 ' Recorrer las fórmulas del informe
-                Try
-                    For Each formula In report.DataDefinition.FormulaFields
-                        Debug.Print(formula.Name)
-                        ' Verificar si el nombre de la fórmula tiene un valor definido en el diccionario
-                        Dim nombreSinCaracteres As String = formula.Name.Replace("{@", "").Replace("}", "").Trim()
-                        ' Each value is set as a quoted string literal, its apostrophes doubled, so
-                        ' "Titulo|Ventas" gives 'Ventas'. An exception in this loop is thrown on, and
-                        ' the report is not exported.
-                        If formulas.ContainsKey(nombreSinCaracteres) Then
-                            ' Asignar el valor desde el diccionario a la fórmula del informe
-                            formula.Text = "'" & formulas(nombreSinCaracteres).Replace("'", "''") & "'"
-                        End If
-                    Next
-                Catch ex As Exception
-                    Throw
-                End Try
+                For Each formula In report.DataDefinition.FormulaFields
+                    Debug.Print(formula.Name)
+                    ' Verificar si el nombre de la fórmula tiene un valor definido en el diccionario
+                    Dim nombreSinCaracteres As String = formula.Name.Replace("{@", "").Replace("}", "").Trim()
+                    ' Each value is set as a quoted string literal, its apostrophes doubled, so
+                    ' "Titulo|Ventas" gives 'Ventas'. An exception in this loop is thrown on, and
+                    ' the report is not exported.
+                    If formulas.ContainsKey(nombreSinCaracteres) Then
+                        ' Asignar el valor desde el diccionario a la fórmula del informe
+                        formula.Text = "'" & formulas(nombreSinCaracteres).Replace("'", "''") & "'"
+                    End If
+                Next
 
             End If
             ' The exported PDF is not attached automatically. Attachments come only from the mail
@@ -286,7 +281,6 @@ Module inicio
     End Function
 
     Public Function Crear_CabeceraInformes(ByVal report As ReportDocument, baseDatos As String) As Boolean
-        Dim Retorno As Boolean
         Dim cn As New OleDbConnection(baseDatos)
         Dim da As New OleDbDataAdapter
         Dim cm As OleDbCommand
@@ -307,7 +301,6 @@ Module inicio
             da.Fill(ds)
             ' When the empresas table has no rows, the report is left unchanged.
             If ds.Tables(0).Rows.Count = 0 Then
-                Retorno = True
                 Return True
             End If
         Catch ex As Exception
@@ -315,7 +308,6 @@ Module inicio
 
             ' Execution continues into the next block. If ds was never filled, that block fails,
             ' writes 1274 again and returns False.
-            Retorno = True
             GenerarError("1274", "Error generando la cabecera   " & ex.Message, ex.ToString)
         Finally
             cn.Close()
@@ -329,9 +321,9 @@ Module inicio
             If Nz(dr.Item("AnagramaFactura")) <> "" Then
                 For Each PObj As ReportObject In sect.ReportObjects
                     If TypeOf PObj Is BlobFieldObject Then
-                        Dim LogoiO As BlobFieldObject = PObj
-                        With LogoiO
-                            If .Name.ToString.ToLower.IndexOf("AnagramaFacturaImagen".ToLower) >= 0 Then
+                        Dim Logo As BlobFieldObject = PObj
+                        With Logo
+                            If .Name.ToLower.IndexOf("AnagramaFacturaImagen".ToLower) >= 0 Then
                                 .ObjectFormat.EnableSuppress = False
                                 ' NzI turns null, blank or non-numeric values into 0, so a missing
                                 ' position puts the logo at 0.
@@ -348,9 +340,9 @@ Module inicio
             If Nz(dr.Item("CabeceraFactura")) <> "" Then
                 For Each PObj As ReportObject In sect.ReportObjects
                     If TypeOf PObj Is CrystalDecisions.CrystalReports.Engine.FieldObject Then
-                        Dim LogoiO As CrystalDecisions.CrystalReports.Engine.FieldObject = PObj
-                        With LogoiO
-                            If .Name.ToString.ToLower.IndexOf("CabeceraFactura".ToLower) >= 0 Then
+                        Dim Cabecera As CrystalDecisions.CrystalReports.Engine.FieldObject = PObj
+                        With Cabecera
+                            If .Name.ToLower.IndexOf("CabeceraFactura".ToLower) >= 0 Then
                                 .ObjectFormat.EnableSuppress = False
                                 .Height = 3000
                                 .Width = 6000
@@ -425,7 +417,7 @@ Module inicio
     End Sub
 
     Sub LeerParametrosEMAIL(ByVal Fichero As String)
-        Dim Linea As Integer = -1
+        Dim Seccion As Integer = -1
         Dim Conta As Integer = 0
         Dim PrimeraParte As String = ""
         Dim SegundaParte As String = ""
@@ -443,42 +435,42 @@ Module inicio
             ' marker line itself is dropped, and the line after it is read as the section's first
             ' value.
             If text.IndexOf("--0--") > 0 Then
-                Linea = 0
+                Seccion = 0
                 Conta = 0
                 text = sr.ReadLine
             End If
             If text.IndexOf("--1--") > 0 Then
-                Linea = 1
+                Seccion = 1
                 Conta = 0
                 text = sr.ReadLine
             End If
             If text.IndexOf("--2--") > 0 Then
-                Linea = 2
+                Seccion = 2
                 Conta = 0
                 text = sr.ReadLine
             End If
             If text.IndexOf("--3--") > 0 Then
-                Linea = 3
+                Seccion = 3
                 Conta = 0
                 text = sr.ReadLine
             End If
             If text.IndexOf("--4--") > 0 Then
-                Linea = 4
+                Seccion = 4
                 Conta = 0
                 text = sr.ReadLine
             End If
             If text.IndexOf("--5--") > 0 Then
-                Linea = 5
+                Seccion = 5
                 Conta = 0
                 text = sr.ReadLine
             End If
             If text.IndexOf("--6--") > 0 Then
-                Linea = 6
+                Seccion = 6
                 Conta = 0
                 text = sr.ReadLine
             End If
 
-            Select Case Linea
+            Select Case Seccion
                 Case -1
                     Select Case Conta
                         Case 0
@@ -533,7 +525,6 @@ Module inicio
                     Exit While
             End Select
         End While
-        sr.Close()
         End Using
 
     End Sub
