@@ -13,8 +13,8 @@ Public Module Funciones
     Public FicheroZipFtp As String
     Public FicheroRespuesta As String
     Public EjecutarDespuesDeDescomprimir As Boolean
-    Public Carpeta1FTP As String
-    Public Carpeta2FTP As String
+    Public CarpetaDescargaFTP As String
+    Public CarpetaSubidaFTP As String
     Public Sub DescargarCarpetaFTP(rutaRemota As String, rutaLocal As String, usuario As String, contraseña As String)
         If Not Directory.Exists(rutaLocal) Then
             Try
@@ -168,12 +168,12 @@ Public Module Funciones
                 Errores = "0-Sin errores"
         End Select
         Textolblprogreso("Error: " & Errores)
-        Dim Ejecutablecompleto, Carpeta As String
+        Dim Ejecutablecompleto, FicheroResultados As String
         Ejecutablecompleto = Reflection.Assembly.GetExecutingAssembly.Location
-        Carpeta = Path.GetDirectoryName(Ejecutablecompleto) & "\" & FicheroResultadoAutomaticoError
+        FicheroResultados = Path.GetDirectoryName(Ejecutablecompleto) & "\" & FicheroResultadoAutomaticoError
         Try
-            File.Delete(Carpeta)
-            Dim sw As StreamWriter = File.AppendText(Carpeta)
+            File.Delete(FicheroResultados)
+            Dim sw As StreamWriter = File.AppendText(FicheroResultados)
             sw.Write(Errores & TextoOpcional)
             sw.Flush()
             sw.Close()

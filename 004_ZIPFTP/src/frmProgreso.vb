@@ -13,14 +13,14 @@ Public Class frmProgreso
 
 		Carpeta = Campos(0)
 		FicheroZip = Campos(1)
-		Carpeta1FTP = Campos(2)
-		Carpeta2FTP = Campos(3)
+		CarpetaDescargaFTP = Campos(2)
+		CarpetaSubidaFTP = Campos(3)
 		FicheroRespuesta = Campos(4)
 		FicheroZipLocal = Path.Combine(Carpeta, FicheroZip)
-		FicheroZipFtp = Carpeta1FTP & FicheroZip
+		FicheroZipFtp = CarpetaDescargaFTP & FicheroZip
 
 		If FicheroZip = "" Then
-			DescargarCarpetaFTP(Carpeta1FTP, Carpeta, UsuarioFTP, ContraseñaFTP)
+			DescargarCarpetaFTP(CarpetaDescargaFTP, Carpeta, UsuarioFTP, ContraseñaFTP)
 		Else
 			DescargarFtp(FicheroZipFtp, FicheroZipLocal, UsuarioFTP, ContraseñaFTP)
 			ExtraerZip(FicheroZipLocal, Carpeta)
@@ -28,7 +28,7 @@ Public Class frmProgreso
 
 		If FicheroRespuesta <> "" Then
 			Try
-				SubirFtp(Path.Combine(Carpeta, FicheroRespuesta), Carpeta2FTP & FicheroRespuesta, UsuarioFTP, ContraseñaFTP)
+				SubirFtp(Path.Combine(Carpeta, FicheroRespuesta), CarpetaSubidaFTP & FicheroRespuesta, UsuarioFTP, ContraseñaFTP)
 			Catch ex As Exception
 				GenerarError(3, " - " & ex.Message)
 			End Try
